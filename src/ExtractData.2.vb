@@ -637,5 +637,9 @@ Partial Public Class ExtractData
                 End If
             End Try
         End While
+        ' A stop that comes during the sleep ends the loop without a pass, so the references
+        ' are dropped here too.
+        Start_ExtractClass = Nothing
+        thr_ExtractClass = Nothing
     End Sub
 End Class

@@ -4,8 +4,8 @@ Partial Public Class ExtractData
     Private wbook As Microsoft.Office.Interop.Excel.Workbook
     Private wsheet As Microsoft.Office.Interop.Excel.Worksheet
     Private dirty As Boolean
-    Private a(20) As String
-    Private p(300, 300) As String
+    Private rowValues(20) As String
+    Private prevValues(300, 300) As String
     Private count, first, i, l As Integer
     Private StartRange, EndRange As String
     Private statusUpdate As Integer
@@ -35,7 +35,12 @@ Partial Public Class ExtractData
             first = 1
             ' Attaches to the Excel instance already running instead of starting one. It throws
             ' when none is running, and the Catch below then leaves wbook and wsheet as Nothing.
-            excelApp = System.Runtime.InteropServices.Marshal.GetActiveObject("Excel.Application")
+            Try
+                excelApp = System.Runtime.InteropServices.Marshal.GetActiveObject("Excel.Application")
+            Catch ex As NotImplementedException
+                ' Mono has no GetActiveObject; CreateObject finds the class by its ProgId there.
+                excelApp = CreateObject("Excel.Application")
+            End Try
             ' ActiveWorkbook is Nothing when no workbook is open, so the next line throws into the
             ' same Catch.
             wbook = excelApp.ActiveWorkbook
@@ -45,6 +50,16 @@ Partial Public Class ExtractData
         Catch ex As Exception
 
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Posts the message as the body to URLs1, and to URLs2 too when it is set.
+    ''' </summary>
+    Private Sub MakeWebRequest(ByVal message As String)
+        Using web As New System.Net.WebClient
+            web.UploadString(URLs1, message)
+            If URLs2 <> "" Then web.UploadString(URLs2, message)
+        End Using
     End Sub
 
 End Class
