@@ -12,7 +12,8 @@ Partial Public Class ExtractData
     Sub retrivedata()
         ' Each pass reads the sheet and writes every row to itemdata2. It then collects the
         ' records with UpdateRow=1, posts them if posting is on, and sleeps. Clearing ExtractFlag
-        ' elsewhere ends the loop only at this check, after the current pass and its sleep.
+        ' elsewhere ends the loop after the current pass, or at this check when it comes during
+        ' the sleep.
         While ExtractFlag
             Try
                 MainMdiForm.LoadComponent()
@@ -615,15 +616,16 @@ Partial Public Class ExtractData
                 first = 0
                 MainMdiForm.LoadComponent()
                 ' When a stop has been requested, the shared references to this worker and its
-                ' thread are dropped here by the worker itself, before its final sleep.
+                ' thread are dropped here by the worker itself, and it ends at once, so that a
+                ' Start that follows cannot wake it again.
                 If ExtractFlag = False Then
                     Start_ExtractClass = Nothing
                     thr_ExtractClass = Nothing
+                    Exit While
                 End If
                 ' Thread.Sleep takes RefreshTime in milliseconds. With 1000, a new pass starts
                 ' about one second after the previous one ends, so the real interval also includes
-                ' the time the pass took. The thread still sleeps once more after a stop request
-                ' before the loop ends.
+                ' the time the pass took.
                 Thread.Sleep(RefreshTime)
             Catch ex As Exception
                 ' Any error abandons the rest of the pass. Rows already written stay in itemdata2,
@@ -634,6 +636,7 @@ Partial Public Class ExtractData
                 If ExtractFlag = False Then
                     Start_ExtractClass = Nothing
                     thr_ExtractClass = Nothing
+                    Exit While
                 End If
             End Try
         End While
