@@ -51,8 +51,8 @@ Partial Public Class ExtractData
                                 flag(field - 2) = 2
                             Else
                                 rowValues(field - 1) = data(rec, field)
-                                ' Only sheet columns 2 to 15 are compared here, filling flag(0) to
-                                ' flag(13).
+                                ' Sheet columns 2 to 16 are compared here, filling flag(0) to
+                                ' flag(14).
                                 Select Case field
                                     Case 2
                                         ' ColsList.Item(0) controls sheet column 2; in general
@@ -212,6 +212,17 @@ Partial Public Class ExtractData
                                             End If
                                         Else
                                             flag(13) = 2
+                                        End If
+
+                                    Case 16
+                                        If ColsList.Item(14) = True Then
+                                            flag(14) = ZStatus(prevValues(rec, field), data(rec, field))
+                                            If flag(14) = 2 Then
+                                            Else
+                                                dirty = True
+                                            End If
+                                        Else
+                                            flag(14) = 2
                                         End If
                                 End Select
                             End If

@@ -19,8 +19,8 @@ Public Class frmExcel2Access
         Text = "Save Data From Excel"
         AutoSize = True
         Dim layout As New TableLayoutPanel With {.ColumnCount = 2, .AutoSize = True, .Dock = DockStyle.Fill}
-        ' The watched columns are sheet columns 2 to 15, all watched at first.
-        For k = 2 To 15
+        ' The watched columns are sheet columns 2 to 16, all watched at first.
+        For k = 2 To 16
             chkCols.Items.Add("Column " & k, True)
         Next
         Dim inputs() As Object = {"Start cell", txtStartRange, "End cell", txtEndRange, "Refresh time (ms)", numRefreshTime,
@@ -59,7 +59,7 @@ Public Class frmExcel2Access
     Private Sub btnStart_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnStart.Click
         If Start_ExtractClass IsNot Nothing Then Return
         Dim watched As New ArrayList
-        For k = 0 To 13
+        For k = 0 To 14
             watched.Add(chkCols.GetItemChecked(k))
         Next
         NoCols = 2 * numCols.Value - 1

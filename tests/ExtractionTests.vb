@@ -77,7 +77,7 @@ Public Class ExtractionTests
     <Fact>
     Public Sub MainWindowOpensWithEveryInput()
         Assert.True(form.Visible)
-        Assert.Equal(14, form.chkCols.CheckedItems.Count)
+        Assert.Equal(15, form.chkCols.CheckedItems.Count)
         Assert.Equal(5D, form.numCols.Minimum)
         Assert.Equal(16D, form.numCols.Maximum)
         Assert.Equal("Extraction stopped", form.lblStatus.Text)
@@ -109,6 +109,19 @@ Public Class ExtractionTests
         Assert.Equal(9.0, changed("XYZ")(9))
         Assert.Equal(2L, changed("XYZ")(10))
         Assert.Equal(0L, changed("XYZ")(31))
+    End Sub
+
+    <Fact>
+    Public Sub TheLastOfSixteenColumnsIsComparedToo()
+        Dim values As String = String.Join(",", Enumerable.Range(1, 15))
+        WriteBook("ABC," & values, "XYZ," & values)
+        form.txtEndRange.Text = "P3"
+        form.numCols.Value = 16
+        StartExtraction(500)
+        Assert.Equal(2L, WaitForSecondPass()("ABC")(30))
+        WriteBook("ABC," & values.Replace(",15", ",99"), "XYZ," & values)
+        WaitFor(Function() CInt(Records()("ABC")(31)) = 1)
+        Assert.Equal(New Object() {99.0, 1L}, Records()("ABC").Skip(29).Take(2))
     End Sub
 
     <Fact>
