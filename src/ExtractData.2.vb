@@ -14,6 +14,9 @@ Partial Public Class ExtractData
         ' records with UpdateRow=1, posts them if posting is on, and sleeps. Clearing ExtractFlag
         ' elsewhere ends the loop after the current pass, or at this check when it comes during
         ' the sleep.
+        ' Cells become text, and Val's numbers become SQL text, with '.' as the decimal point
+        ' whatever the machine's culture, as Val and SQLite read them.
+        Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
         While ExtractFlag
             Try
                 MainMdiForm.LoadComponent()

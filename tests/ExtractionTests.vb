@@ -23,6 +23,7 @@ Public Class ExtractionTests
         form.Close()
         If scon IsNot Nothing Then scon.Close()
         scon = Nothing
+        Globalization.CultureInfo.DefaultThreadCurrentCulture = Nothing
     End Sub
 
     Private Sub WriteBook(ByVal ParamArray rows() As String)
@@ -85,7 +86,9 @@ Public Class ExtractionTests
 
     <Fact>
     Public Sub FirstPassStoresEveryRowAndNextPassLeavesThemClean()
-        ' Post is on with no URL 1: nothing is posted and extraction goes on.
+        ' Post is on with no URL 1: nothing is posted and extraction goes on. The machine's
+        ' culture writes 1.5 as "1,5".
+        Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo("de-DE")
         StartExtraction(1000, post:=True)
         WaitFor(Function() Records().Count = 2)
         Dim first = Records()
