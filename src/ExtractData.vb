@@ -34,7 +34,7 @@ Partial Public Class ExtractData
             ChkPost = ChPost
             first = 1
             ' Attaches to the Excel instance already running instead of starting one. It throws
-            ' when none is running, and the Catch below then leaves wbook and wsheet as Nothing.
+            ' when none is running, into the Catch below.
             Try
                 excelApp = System.Runtime.InteropServices.Marshal.GetActiveObject("Excel.Application")
             Catch ex As NotImplementedException
@@ -48,7 +48,10 @@ Partial Public Class ExtractData
             wsheet = wbook.ActiveSheet
             wsheet.Visible = Microsoft.Office.Interop.Excel.XlSheetVisibility.xlSheetVisible
         Catch ex As Exception
-
+            ' With no workbook there is nothing to read: the user is told, and the cleared flag
+            ' ends the worker before its first pass.
+            ExtractFlag = False
+            MsgBox("Excel is not running or has no open workbook, so extraction did not start." & vbCrLf & ex.Message, MsgBoxStyle.Exclamation)
         End Try
     End Sub
 

@@ -195,11 +195,20 @@ Public Class ExtractionTests
     End Sub
 
     <Fact>
-    Public Sub WithNoWorkbookOpenItKeepsRunningAndStoresNothing()
+    Public Sub WithNoWorkbookOpenStartSaysSoAndDoesNotStart()
         Environment.SetEnvironmentVariable("EXCEL_WORKBOOK", Nothing)
+        ' Closes the message box that Start shows.
+        Dim boxes As New List(Of Windows.Forms.Form)
+        Dim closer As New Windows.Forms.Timer With {.Interval = 200, .Enabled = True}
+        AddHandler closer.Tick, Sub()
+                                    boxes.AddRange(Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(f) f IsNot form))
+                                    boxes.ForEach(Sub(f) f.Close())
+                                End Sub
         StartExtraction(200)
-        Threading.Thread.Sleep(1500)
-        Assert.True(thr_ExtractClass.IsAlive)
+        closer.Stop()
+        Assert.NotEmpty(boxes)
+        Assert.Equal("Extraction stopped", form.lblStatus.Text)
+        WaitFor(Function() Start_ExtractClass Is Nothing)
         Assert.Empty(Records())
     End Sub
 End Class
