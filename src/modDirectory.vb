@@ -2,5 +2,5 @@ Module modDirectory
     ''' <summary>
     ''' Changes the working folder for the whole process; nonzero return means success.
     ''' </summary>
-    Declare Function SetCurrentDirectory Lib "kernel32" Alias "SetCurrentDirectoryA" (ByRef lpPathName As String) As Long
+    Declare Function SetCurrentDirectory Lib "kernel32" Alias "SetCurrentDirectoryA" (ByVal lpPathName As String) As Integer
 End Module
