@@ -10,13 +10,13 @@ Partial Public Class ExtractData
     ''' on every pass, so the cost of a pass grows with RowsCnt times ColsCnt.
     ''' </summary>
     Sub retrivedata()
+        ' Cells become text, and Val's numbers become SQL text, with '.' as the decimal point
+        ' whatever the machine's culture, as Val and SQLite read them.
+        Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
         ' Each pass reads the sheet and writes every row to itemdata2. It then collects the
         ' records with UpdateRow=1, posts them if posting is on, and sleeps. Clearing ExtractFlag
         ' elsewhere ends the loop after the current pass, or at this check when it comes during
         ' the sleep.
-        ' Cells become text, and Val's numbers become SQL text, with '.' as the decimal point
-        ' whatever the machine's culture, as Val and SQLite read them.
-        Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
         While ExtractFlag
             Try
                 MainMdiForm.LoadComponent()

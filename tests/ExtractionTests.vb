@@ -30,7 +30,8 @@ Public Class ExtractionTests
         IO.File.WriteAllLines(workbook, {"name,a,b,c,d,e"}.Concat(rows))
     End Sub
 
-    ' Clicks Start with the sample range A2:F3, 2 rows and 6 columns, and the given settings.
+    ' Clicks Start with the window's range, A2:F3 with 2 rows and 6 columns unless the test set
+    ' another, and the given settings.
     Private Sub StartExtraction(ByVal refreshTime As Integer, Optional ByVal url1 As String = "", Optional ByVal url2 As String = "", Optional ByVal post As Boolean = False)
         form.numRefreshTime.Value = refreshTime
         form.txtURL1.Text = url1
