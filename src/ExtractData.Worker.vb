@@ -25,11 +25,9 @@ Partial Public Class ExtractData
                 ' every row.
                 Dim flag(15) As Integer
                 Dim data(300, 300)
-                Dim cnt As Integer
                 ' postmessage holds the lines of one pass only. It is emptied here so that nothing
                 ' collected in an earlier or failed pass is sent again.
                 postmessage = ""
-                cnt = 0
                 ' Range.Value on a multi-cell range returns a 1-based two-dimensional array, so
                 ' data(rec, 1) is the first column of the range, not of the sheet. The 300 by 300
                 ' array declared above is replaced, not filled. RowsCnt and ColsCnt must not

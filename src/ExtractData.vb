@@ -6,7 +6,7 @@ Partial Public Class ExtractData
     Private dirty As Boolean
     Private rowValues(20) As String
     Private prevValues(300, 300) As String
-    Private count, first, i, l As Integer
+    Private first As Integer
     Private StartRange, EndRange As String
     Private statusUpdate As Integer
     Private RefreshTime As Integer
