@@ -1,7 +1,7 @@
-Imports Microsoft.office.interop
-Imports System.data.oledb
+Imports Microsoft.Office.Interop
+Imports System.Data.OleDb
 Imports System.Threading
-Imports System.data.sqlite
+Imports System.Data.SQLite
 
 Partial Public Class ExtractData
 
